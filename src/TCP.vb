@@ -880,7 +880,7 @@ Partial Public Class TCP
       Protected Friend ReadOnly Property RemoteIP() As String
          Get
             Try
-               Return CType(Socket.RemoteEndPoint, IPEndPoint).ToString
+               Return CType(Socket.RemoteEndPoint, IPEndPoint).Address.ToString
             Catch
                Return ""
             End Try
@@ -889,7 +889,7 @@ Partial Public Class TCP
       Protected Friend ReadOnly Property RemotePort() As Integer
          Get
             Try
-               Return CType(Socket.LocalEndPoint, IPEndPoint).Port
+               Return CType(Socket.RemoteEndPoint, IPEndPoint).Port
             Catch
                Return 0
             End Try
