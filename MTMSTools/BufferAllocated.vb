@@ -9,7 +9,9 @@ Public Class BufferAllocated
 
    Public ReadOnly Property Len() As Integer
       Get
-         Return iHeld
+         SyncLock Me
+            Return iHeld
+         End SyncLock
       End Get
    End Property
 

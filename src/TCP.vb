@@ -623,10 +623,13 @@ Partial Public Class TCP
    'WorkerDispatch
    Private Sub WorkerJobPooled(ByVal oData As Object)
       Dim oClient As TCPClient
+      Dim lReceived As Long
       Try
          oClient = oData
+         lReceived = oClient.TotalReceived
          'only triggered by mutual exclusion bit that there was something to get
          While Not oClient.Socket Is Nothing AndAlso oClient.ReceiveBuffer.Len > 0
+            lReceived = oClient.TotalReceived
             Dim iByteheld As Integer = oClient.ReceiveBuffer.Len
             ClientReceived(oClient) 'handle a ManCommand in the stack
             ' A pass that consumed nothing means the frame is still incomplete or another thread
@@ -636,6 +639,8 @@ Partial Public Class TCP
       Finally
          ' Clearing the flag lets the next received data queue a new worker for this client.
          oClient.WorkerRunningLock = 0
+         ' Data received since the last pass began may have found the flag still set and queued no worker.
+         If oClient.Socket IsNot Nothing AndAlso System.Threading.Interlocked.Read(oClient.TotalReceived) <> lReceived AndAlso System.Threading.Interlocked.Exchange(oClient.WorkerRunningLock, 1) = 0 Then ThreadPool.Execute(WorkerJobCallback, oClient)
       End Try
    End Sub
 #End Region

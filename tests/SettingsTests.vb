@@ -30,9 +30,11 @@ Public Class SettingsTests
          Dim oTerminal As Terminal = oTest.Connect(1)
          oTerminal.Send(ManCommand.ePacketType.Command, 5, "abc")
          oTerminal.Receive()
+         'The client's line: ID, address, port, bytes sent, bytes received
+         Dim sClient As String = "1              127.0.0.1:" & CStr(oTerminal.Port).PadRight(5) & "      23      26 "
+         TestServer.WaitFor(Function() CStr(oSettings.Read("stats")).Contains(sClient))
          Dim sStats As String = oSettings.Read("stats")
          Assert.Contains("TCPClients(1/100):", sStats)
-         Assert.Contains("1              127.0.0.1:" & CStr(oTerminal.Port).PadRight(5) & "      23      26 ", sStats)
          Assert.Contains("ThreadPool.JobsRun=1", sStats)
          Assert.Contains("TCPClient.Received:" & vbCrLf & "0201000000130000000000000000000000050000000061626303", oTest.Log)
          Assert.Contains("TCP.CommandReceive=1", CType(oTest.Server, MTMSInterface.IStatProvider).Stats.StatString("TCP."))
