@@ -36,7 +36,7 @@ Public Class LogWriter
       Dim sLine As String = Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & " " & ShortName
       If lConnectionID <> 0 Then sLine &= " (" & lConnectionID & ")"
       SyncLock Stats
-         If TargetLog Is Nothing Then Console.Out.WriteLine(sLine & " " & sKind & ": " & sText) Else TargetLog.WriteLine(sLine & " " & sKind & ": " & sText)
+         Call If(TargetLog, Console.Out).WriteLine(sLine & " " & sKind & ": " & sText)
       End SyncLock
    End Sub
 
