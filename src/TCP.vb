@@ -121,7 +121,7 @@ Partial Public Class TCP
             Case "applicationid" : ApplicationID = oValue
             Case "maxclientcount"
                Setting.MaxClientCount = oValue
-               ' The poll array is kept at MaxClientCount + 1 entries, one count slot plus one per
+               ' The poll array is sized to MaxClientCount + 1 entries, one count slot plus one per
                ' handle. For example, 100 clients need 101 slots.
                ReDim APIPollDelayFDS(Setting.MaxClientCount)
                Return True
@@ -211,6 +211,10 @@ Partial Public Class TCP
          Return True
       Catch
          Log.AppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
+         ' A failed start leaves nothing running: the flag, the thread pool and the socket are undone.
+         bApplicationRunning = False
+         ThreadPool.Stop()
+         If oServerSocket IsNot Nothing Then oServerSocket.Close()
          Return False
       End Try
    End Function
@@ -370,7 +374,6 @@ Partial Public Class TCP
                      Log.Error("No Security Key Provider available", oTCP.ConnectionID)
                      oCommand.Status = 10
                      oCommand.PacketType = MTMSTools.ManCommand.ePacketType.Response
-                     oTCP.ReceiveBuffer.Read()
                      Return oCommand
                   End If
                   'Get the key
@@ -381,7 +384,6 @@ Partial Public Class TCP
                      Log.Warning("Unknown encryption key" & vbCrLf & "MTMSID=" & iTerminalID & vbCrLf & "KeyID=" & iKeyID & vbCrLf & "IPAddress=" & oTCP.RemoteIP, oTCP.ConnectionID)
                      oCommand.Status = 201
                      oCommand.PacketType = MTMSTools.ManCommand.ePacketType.Response
-                     oTCP.ReceiveBuffer.Read()
                      'Send response to client that connection is encrypted only.
                      Return oCommand
                   Else 'Use the encryption key
@@ -395,7 +397,6 @@ Partial Public Class TCP
                      If oCommand.Status = 203 Then  'Decrypt errors only reported when keyneed or found,its no random dataincoming.
                         Stats.DecryptionFailed += 1
                         oCommand.PacketType = MTMSTools.ManCommand.ePacketType.Response
-                        oTCP.ReceiveBuffer.Read()
                         'Send response to client that decrypting failed
                         Return oCommand
                      End If
@@ -410,8 +411,6 @@ Partial Public Class TCP
                      Return Nothing 'Found data without header or frame error on command, ignore the data
                   End If
                End If
-               'Remove the packet
-               oTCP.ReceiveBuffer.Read()
                Return oCommand
             End If
          Loop
@@ -514,6 +513,8 @@ Partial Public Class TCP
                   Stats.ResponseReceive += 1
                   oClient.WorkerRunningLock = 0
                   oClient.ReadyEvent.Set()
+                  ' Frames that arrived behind the response are left to a worker.
+                  If oClient.ReceiveBuffer.Len > 0 AndAlso System.Threading.Interlocked.Exchange(oClient.WorkerRunningLock, 1) = 0 Then ThreadPool.Execute(WorkerJobCallback, oClient)
                   Return New MTMSInterface.MTMSResponse(oReceived.Status, oReceived.Data)
                End If
             End While
@@ -525,8 +526,12 @@ Partial Public Class TCP
             Return MTMSInterface.MTMSResponse.Status_FAILED
          End If
       Catch
-         ' The client lock must be released here too, or later commands wait 5 s and fail.
-         If oClient IsNot Nothing Then oClient.ReadyEvent.Set()
+         ' The client lock and the worker flag must be released here too, or later commands wait
+         ' 5 s and fail, and the terminal's own commands are never handled.
+         If oClient IsNot Nothing Then
+            oClient.WorkerRunningLock = 0
+            oClient.ReadyEvent.Set()
+         End If
          Log.AppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
          Return MTMSInterface.MTMSResponse.Status_FAILED
       End Try
@@ -671,8 +676,9 @@ Partial Public Class TCP
          Dim iCount As Integer
          For Each oClient As TCPClient In arrClients
             iCount += 1
-            ' Slot 0 holds the count, so handles start at index 1. The array needs at least one
-            ' more slot than there are clients.
+            ' Slot 0 holds the count, so handles start at index 1. The array grows when there are
+            ' more clients than slots, as with MaxClientCount 0 (no limit).
+            If iCount >= APIPollDelayFDS.Length Then ReDim Preserve APIPollDelayFDS(iCount)
             APIPollDelayFDS(iCount) = oClient.Socket.Handle.ToInt32
          Next
          If iCount = 0 Then
@@ -693,6 +699,8 @@ Partial Public Class TCP
          End If
          Return APIPollDelayFDS(0) > 0
       Catch
+         Log.AppError(System.Reflection.MethodInfo.GetCurrentMethod.Name)
+         System.Threading.Thread.Sleep(iTimeoutMs)
          Return False
       End Try
    End Function

@@ -41,6 +41,10 @@ Public Class CommandTests
          Threading.Thread.Sleep(200)
          oFirst.Socket.Send(arrFrame.Skip(10).ToArray)
          Assert.Equal({65}, oFirst.Receive().Data)
+         'Two frames in one send are both answered
+         oFirst.Socket.Send(arrFrame.Concat(arrFrame).ToArray)
+         Assert.Equal({65}, oFirst.Receive().Data)
+         Assert.Equal({65}, oFirst.Receive().Data)
 
          oTest.Server.Settings.Write("EncryptionRequired", True)
          oTest.Server.Settings.Write("MTMSID", 4711)

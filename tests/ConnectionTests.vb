@@ -37,6 +37,13 @@ Public Class ConnectionTests
          Assert.True(New Terminal(oTest.Port).Closed())
          Assert.Contains("Client ConnectionID not assigned", oTest.Log)
          Assert.Contains("ThreadListenNoConnectionID=1", oTest.Stats)
+
+         'MaxClientCount 0 takes any number, and the poll loop still waits in select
+         oTest.NextID = 3
+         oTest.Server.Settings.Write("MaxClientCount", 0)
+         oTest.Connect(3)
+         Threading.Thread.Sleep(200)
+         Assert.DoesNotContain("APIPollDelay", oTest.Log)
       End Using
    End Sub
 End Class

@@ -6,15 +6,24 @@ Public Class HostCommandTests
    <Fact>
    Public Sub CommandReturnsTheTerminalsAnswer()
       Using oTest As New TestServer
+         AddHandler oTest.Server.CommandApplication, Sub(iApplicationType As Integer, lConnectionID As Long, ByRef oReceived As MTMSInterface.IMTMSCommand, ByRef oResponse As MTMSInterface.IMTMSResponse) oResponse = New MTMSInterface.MTMSResponse(0, oReceived.Data)
          Dim oTerminal As Terminal = oTest.Connect(1)
          Dim oCommand As Task(Of MTMSInterface.IMTMSResponse) = SendCommand(oTest, 1)
          Dim oSent As ManCommand = oTerminal.Receive()
          Assert.Equal({ManCommand.ePacketType.Command, 7, 9}, {oSent.PacketType, oSent.ApplicationType, oSent.Command})
          Assert.Equal("hi", Text.Encoding.ASCII.GetString(oSent.Data))
-         oTerminal.Send(ManCommand.ePacketType.Response, 9, "ok")
+         'The answer, with the terminal's own command behind it in the same send
+         Dim arrOwn() As Byte = New ManCommand With {.PacketType = ManCommand.ePacketType.Command, .Data = {65}}.PacketGet
+         oTerminal.Socket.Send(New ManCommand With {.PacketType = ManCommand.ePacketType.Response, .Command = 9, .Data = {111, 107}}.PacketGet.Concat(arrOwn).ToArray)
          Assert.Equal("ok", Text.Encoding.ASCII.GetString(oCommand.Result.Data))
+         Assert.Equal({65}, oTerminal.Receive().Data)
          Assert.Null(SendCommand(oTest, 99).Result)
          Assert.False(oTest.Server.IsConnection(99))
+
+         'A command that fails inside Command leaves the terminal's own commands answered
+         Assert.Equal(-1, oTest.Server.Command(1, 7, Nothing).Status)
+         oTerminal.Send(ManCommand.ePacketType.Command, 5, "mine")
+         Assert.Equal("mine", Text.Encoding.ASCII.GetString(oTerminal.Receive().Data))
       End Using
    End Sub
 
