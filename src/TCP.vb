@@ -35,7 +35,7 @@ Partial Public Class TCP
    'Needed because socket.connected is not reliable
    'read: Socket.APISelect(0, oClient.Socket.Handle.ToInt32)
    <DllImport("ws2_32.dll", EntryPoint:="select", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
-   Private Shared Function APISelect(ByVal ignoredParameter As Integer, ByVal readfds() As Int32, ByVal ignoredA As IntPtr, ByVal ignoredB As IntPtr, ByVal nullTimeout() As Int32) As Integer
+   Private Shared Function APISelect(ByVal nfds As Integer, ByVal readfds() As Int32, ByVal writefds As IntPtr, ByVal exceptfds As IntPtr, ByVal timeout() As Int32) As Integer
    End Function
    Private ReadOnly APIPollReadFDS() As Int32 = {1, 0}
    ''' <summary>
