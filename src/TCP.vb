@@ -161,7 +161,7 @@ Partial Public Class TCP
          ' and receive times, and the buffered byte count.
          sStats &= vbCrLf & "TCPServer:" & vbCrLf
          'Threadpool information
-         sStats &= CType(ThreadPool, MTMSInterface.IStatBag).StatString("ThreadPool")
+         sStats &= ThreadPool.StatString("ThreadPool")
          sStats &= "TCPClients(" & arrTCPClient.Count & "/" & Setting.MaxClientCount & "):" & vbCrLf
          For Each oTCPClient As TCPClient In arrTCPClient
             sStats &= MTMSTools.GeneralConvert.TeeLoppuSpace(oTCPClient.ConnectionID, 8) & " " & MTMSTools.GeneralConvert.TeeEtuMerkki(oTCPClient.RemoteIP, " ", 15) & ":" & MTMSTools.GeneralConvert.TeeLoppuSpace(oTCPClient.RemotePort, 5) & " " & MTMSTools.GeneralConvert.TeeEtuMerkki(oTCPClient.TotalSend, " ", 7) & " " & MTMSTools.GeneralConvert.TeeEtuMerkki(oTCPClient.TotalReceived, " ", 7) & " " & oTCPClient.LastConnect & " " & oTCPClient.LastSend & " " & oTCPClient.LastReceive & " " & oTCPClient.ReceiveBuffer.Len & vbCrLf
