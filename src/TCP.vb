@@ -190,8 +190,7 @@ Partial Public Class TCP
          'Start the threadpool
          ThreadPool.Start()
          If Setting.ServerIP Is Nothing OrElse Setting.ServerIP = "" Then    'bind to any ip
-            ' Address 0 is IPAddress.Any, which listens on all local interfaces.
-            oServerSocket.Bind(New System.Net.IPEndPoint(0, Setting.ServerPort))
+            oServerSocket.Bind(New System.Net.IPEndPoint(System.Net.IPAddress.Any, Setting.ServerPort))
          Else  'bind to the given ip
             oServerSocket.Bind(New System.Net.IPEndPoint(System.Net.IPAddress.Parse(Setting.ServerIP), Setting.ServerPort))
          End If
@@ -447,9 +446,8 @@ Partial Public Class TCP
          If oClient Is Nothing Then
             Return Nothing 'Client not found
          Else
-            ' Ticks are 100 ns, so dividing by 10000 gives milliseconds. ResponseTimeout 10000
-            ' means a 10 s wait.
-            Dim lClientStartTime As Long = Now.Ticks \ 10000
+            ' ResponseTimeout is in milliseconds: 10000 means a 10 s wait.
+            Dim lClientStartTime As Long = Now.Ticks \ TimeSpan.TicksPerMillisecond
             ' ReadyEvent is an auto-reset event that starts signalled. It works as a per-client
             ' lock shared with ClientReceived, so every exit below must call Set again. Otherwise
             ' the client is never handled again.
@@ -496,8 +494,8 @@ Partial Public Class TCP
             End If
             'ClientWait for a valid response
             Dim oReceived As MTMSTools.ManCommand
-            lClientStartTime = Now.Ticks \ 10000
-            While (Now.Ticks \ 10000) - lClientStartTime < Setting.ResponseTimeout
+            lClientStartTime = Now.Ticks \ TimeSpan.TicksPerMillisecond
+            While (Now.Ticks \ TimeSpan.TicksPerMillisecond) - lClientStartTime < Setting.ResponseTimeout
                oReceived = ReceivePacket(oClient)
                If oReceived Is Nothing Then
                   ' The poll thread sets ReceiveEvent whenever bytes arrive. This wait lasts at
@@ -506,7 +504,7 @@ Partial Public Class TCP
                ElseIf oReceived.PacketType = MTMSTools.ManCommand.ePacketType.LinkControl Then
                   ' A link-control packet from the terminal restarts the timeout, so a terminal
                   ' that keeps sending them extends the wait.
-                  lClientStartTime = Now.Ticks \ 10000
+                  lClientStartTime = Now.Ticks \ TimeSpan.TicksPerMillisecond
                   Stats.LinkControlReceive += 1
                Else
                   'Valid command response found.
@@ -566,7 +564,7 @@ Partial Public Class TCP
                ' ClientTimeout is in milliseconds and TimeOut is in ticks. For example, 5000 ms
                ' adds 50,000,000 ticks. TimeOut is set only while the handler runs and is 0
                ' otherwise.
-               oTCP.TimeOut = Now.Ticks + Setting.ClientTimeout * 10000
+               oTCP.TimeOut = Now.Ticks + Setting.ClientTimeout * TimeSpan.TicksPerMillisecond
                ' Connection 0 sends the command to the application. Any other value forwards it to
                ' that connection.
                If oCommand.Connection = 0 Then
@@ -587,7 +585,7 @@ Partial Public Class TCP
             'Notify application of secure command.
             Dim oCommand_Impl As MTMSInterface.IMTMSCommand = New MTMSInterface.MTMSCommand(oCommand.Command, oCommand.Data)
             Dim oResponse_Impl As MTMSInterface.IMTMSResponse
-            oTCP.TimeOut = Now.Ticks + Setting.ClientTimeout * 10000
+            oTCP.TimeOut = Now.Ticks + Setting.ClientTimeout * TimeSpan.TicksPerMillisecond
             If oCommand.Connection = 0 Then
                RaiseEvent CommandApplication(oCommand.ApplicationType, oTCP.ConnectionID, oCommand_Impl, oResponse_Impl)
             Else

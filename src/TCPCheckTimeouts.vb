@@ -13,7 +13,7 @@ Partial Public Class TCP
                   ClientSend(oTCPClient, ClientLinkControl)
                   Stats.LinkControlSend += 1
                   ' Moved on only while the handler still runs, which sets TimeOut to 0 when done.
-                  System.Threading.Interlocked.CompareExchange(oTCPClient.TimeOut, lTimeOut + Setting.ClientTimeout * 10000L, lTimeOut)
+                  System.Threading.Interlocked.CompareExchange(oTCPClient.TimeOut, lTimeOut + Setting.ClientTimeout * TimeSpan.TicksPerMillisecond, lTimeOut)
                End If
                If Now.Subtract(oTCPClient.LastActivity).TotalMinutes > Setting.ConnectionTimeout Then
                   ClientQuit(oTCPClient)
