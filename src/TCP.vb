@@ -758,25 +758,25 @@ Partial Public Class TCP
       End Try
    End Function
    'Send data to client, statistics
-   Private Function ClientSend(ByVal oTCP As TCPClient, ByVal sData() As Byte) As Boolean
+   Private Function ClientSend(ByVal oTCP As TCPClient, ByVal oData() As Byte) As Boolean
       Try
          If oTCP.Socket Is Nothing Then Return False 'Closed socket
-         If sData Is Nothing OrElse sData.Length <= 0 Then Return True 'Nothing to send
+         If oData Is Nothing OrElse oData.Length <= 0 Then Return True 'Nothing to send
 
          Dim iStart As Integer = 0
          ' Data goes out in chunks of at most SendSize bytes. For example, 2500 bytes with
          ' SendSize 1024 go as 1024, 1024 and 452. SendSize must be positive, because with 0 the
          ' start index never advances.
-         Do While iStart < sData.Length
+         Do While iStart < oData.Length
             Dim iSendLen As Integer = Setting.SendSize
-            If (sData.Length - iStart) < Setting.SendSize Then iSendLen = (sData.Length - iStart)
+            If (oData.Length - iStart) < Setting.SendSize Then iSendLen = (oData.Length - iStart)
 
             If Setting.DebugMode Then
-               Log.Write("(" & oTCP.ConnectionID & ")TCPClient.Send:" & vbCrLf & MTMSTools.GeneralConvert.Bytes2Hex(sData))
+               Log.Write("(" & oTCP.ConnectionID & ")TCPClient.Send:" & vbCrLf & MTMSTools.GeneralConvert.Bytes2Hex(oData))
             End If
 
             ' A short send is treated as a lost connection, and the client is closed.
-            If oTCP.Socket.Send(sData, iStart, iSendLen, System.Net.Sockets.SocketFlags.None) <> iSendLen Then
+            If oTCP.Socket.Send(oData, iStart, iSendLen, System.Net.Sockets.SocketFlags.None) <> iSendLen Then
                Log.Write("(" & oTCP.ConnectionID & ")TCPClient.Send Failed")
                ClientQuit(oTCP)  'unable to send all data
                Return False
