@@ -83,7 +83,7 @@ Partial Public Class TCP
 #End Region
 
 #Region "Settings"
-   'Get a list of supportedsettings
+   'Get a list of supported settings
    Protected Function SettingList() As String()
       Return Setting.List
    End Function
@@ -334,7 +334,7 @@ Partial Public Class TCP
    'Read from the clients inputbuffer to find a complete ManCommand.
    Private Function ReceivePacket(ByVal oTCP As TCPClient) As MTMSTools.ManCommand
       Try
-         'Read all avaiable data
+         'Read all available data
          Do
             Dim oBuffer() As Byte = oTCP.ReceiveBuffer.Peek
             If oBuffer Is Nothing Then Return Nothing
@@ -393,7 +393,7 @@ Partial Public Class TCP
                      ' on the next packet.
                      oSecurityKey.SetConnectionKey(oTCP.ConnectionID, -1)
                      Log.Warning("Decryption failed" & vbCrLf & "MTMSID=" & iTerminalID & vbCrLf & "KeyID=" & iKeyID & vbCrLf & "IPAddress=" & oTCP.RemoteIP, oTCP.ConnectionID)
-                     If oCommand.Status = 203 Then  'Decrypt errors only reported when keyneed or found,its no random dataincoming.
+                     If oCommand.Status = 203 Then  'Decrypt errors are only reported when a key is needed or found: it is no random incoming data.
                         Stats.DecryptionFailed += 1
                         oCommand.PacketType = MTMSTools.ManCommand.ePacketType.Response
                         'Send response to client that decrypting failed
@@ -649,7 +649,7 @@ Partial Public Class TCP
 #End Region
 
 #Region "Poll"
-   'Timeout in milliseconds
+   'True when the socket is readable, without waiting
    Private Function APIPollRead(ByVal iSocketHandleInt32 As Int32) As Boolean
       Try
          ' The Winsock fd_set layout is a count followed by the handles. Select overwrites the
@@ -823,20 +823,20 @@ Partial Public Class TCP
       Inherits MTMSTools.SettingBase
 
       Protected Friend ApplicationID As Integer = iDefaultApplicationID
-      Protected Friend DebugMode As Boolean '(bool),Runningdebugoutput
+      Protected Friend DebugMode As Boolean '(bool),Running debug output
       Protected Friend MaxClientCount As Integer = 100    '(Integer),MaxClients allowed to connect
-      Protected Friend PollDelayReceive As Integer = 10 '(Integer),(ms)PollDelayForReceivedata
+      Protected Friend PollDelayReceive As Integer = 10 '(Integer),(ms)Poll delay for receive data
       Protected Friend ServerPort As Integer = 7777
       Protected Friend ServerIP As String
-      Protected Friend ResponseTimeout As Integer = 10000 'TimeBeforeClientisconsideredlost.
+      Protected Friend ResponseTimeout As Integer = 10000 '(ms)Time to wait for a command's response.
       Protected Friend ClientTimeout As Integer = 5000 'ConnectionTimeout for a running command
-      Protected Friend CheckTimeouts As Boolean '(Boolean),EnablesCronjobtoclearClients
-      Protected Friend ConnectionTimeout As Integer = 1200 'Connectiontimeoutbeforeremove(Minutes)
+      Protected Friend CheckTimeouts As Boolean '(Boolean),Enables the job that clears clients
+      Protected Friend ConnectionTimeout As Integer = 1200 'Connection timeout before remove (minutes)
       Protected Friend ListenBacklog As Integer = 100
-      Protected Friend EncryptionRequired As Boolean 'Server is not accepting Responsebeforeencryption
-      Protected Friend MTMSID As Integer 'Returnedwhenencryptionneeded.
-      Protected Friend ThreadPool As Integer  '(Integer),threadpoolSize
-      Protected Friend SendSize As Integer = 1024  'MaxDatabytessendbeforesleep 100
+      Protected Friend EncryptionRequired As Boolean 'Server is not accepting plain commands, only encrypted ones
+      Protected Friend MTMSID As Integer 'Returned when encryption is needed.
+      Protected Friend ThreadPool As Integer  '(Integer),Thread pool size
+      Protected Friend SendSize As Integer = 1024  'Max data bytes sent in one Send call
    End Class
    'ApplicationStatistics
    Private Class StatsPrivate
@@ -867,22 +867,22 @@ Partial Public Class TCP
       Protected Friend ThreadListenNewConnection As Long
       Protected Friend ThreadListenNoConnectionID As Long
       Protected Friend ThreadListenPoolFull As Long 'Max clients already connected to server.
-      Protected Friend STATICConnectionsOpen As Long  'Getsupdated on connectship changes.
+      Protected Friend STATICConnectionsOpen As Long  'Gets updated on connection changes.
    End Class
    'ClientObject
    Private Class TCPClient
       Protected Friend Socket As System.Net.Sockets.Socket
-      Protected Friend ReadOnly ReceiveBuffer As New MTMSTools.BufferAllocated(8192) '(MTMSTools.BufferAllocated),Receivebuffer
+      Protected Friend ReadOnly ReceiveBuffer As New MTMSTools.BufferAllocated(8192) '(MTMSTools.BufferAllocated),Receive buffer
       ''' <summary>
       ''' Starting signalled lets the first Command or worker take the client without waiting.
       ''' </summary>
-      Protected Friend ReadOnly ReadyEvent As New System.Threading.AutoResetEvent(True) 'WorkerStarttriggerwhenReady.
-      Protected Friend ReadOnly ReceiveEvent As New System.Threading.AutoResetEvent(True) 'ReceiprtTriggerwhenBytesAvaiableinbuffer.
+      Protected Friend ReadOnly ReadyEvent As New System.Threading.AutoResetEvent(True) 'Worker start trigger when ready.
+      Protected Friend ReadOnly ReceiveEvent As New System.Threading.AutoResetEvent(True) 'Receipt trigger when bytes are available in the buffer.
       Protected Friend LastSend As Date = Now, LastReceive As Date = Now, LastConnect As Date = Now '(Date)
-      Protected Friend TotalReceived As Long = 0, TotalSend As Long = 0  '(Long),Databytessend
-      Protected Friend ConnectionID As Long '(Long),Referencecodetoconnection id
+      Protected Friend TotalReceived As Long = 0, TotalSend As Long = 0  '(Long),Data bytes sent
+      Protected Friend ConnectionID As Long '(Long),Reference code to connection ID
       Protected Friend TimeOut As Long = 0
-      Protected Friend WorkerRunningLock As Integer '(Integer),Indicatesaworkeristreatingclient
+      Protected Friend WorkerRunningLock As Integer '(Integer),Indicates a worker is treating the client
 
       Protected Friend Sub New(ByVal oSocket As System.Net.Sockets.Socket)
          Socket = oSocket
